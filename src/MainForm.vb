@@ -9,7 +9,6 @@ Imports Microsoft.Win32
 Public Class MainForm
 
     Private Const SiteUrl As String = "https://play.ralberel.example"
-    Private Const StatusUrl As String = "https://play.ralberel.example/api/status.php"
     Private Const ManifestUrl As String = "https://play.ralberel.example/client/manifest.json"
     Private Const GameRelativePath As String = "Bin\MicroVolts.exe"
     Private Const Lf As String = Chr(10)
@@ -91,7 +90,7 @@ Public Class MainForm
         Dim btnSite = MakeButton("Site", Color.FromArgb(21, 158, 255), Color.White)
         btnSite.Location = New Point(392, 128)
         btnSite.Size = New Size(112, 44)
-        AddHandler btnSite.Click, Sub() Process.Start(SiteUrl)
+        AddHandler btnSite.Click, Sub() Process.Start(serverBox.Text.Trim())
         panel.Controls.Add(btnSite)
 
         Return page
@@ -481,7 +480,7 @@ Public Class MainForm
             Using client As New WebClient()
                 client.Encoding = Encoding.UTF8
                 client.Headers(HttpRequestHeader.UserAgent) = "ZenviZo/1.0"
-                Dim json = Await client.DownloadStringTaskAsync(StatusUrl)
+                Dim json = Await client.DownloadStringTaskAsync(CombineUrl(serverBox.Text.Trim(), "api/status.php"))
                 Dim data = TryCast(serializer.DeserializeObject(json), Dictionary(Of String, Object))
                 If data Is Nothing Then Throw New InvalidDataException("JSON invalido.")
                 Dim online = TryCast(data("game_online"), Dictionary(Of String, Object))
@@ -658,11 +657,11 @@ Public Class MainForm
     End Sub
 
     Private Sub OnRankingEnter()
-        If rankingBrowser.Url Is Nothing Then rankingBrowser.Navigate("https://play.ralberel.example/ranking.php")
+        If rankingBrowser.Url Is Nothing Then rankingBrowser.Navigate(CombineUrl(serverBox.Text.Trim(), "ranking.php"))
     End Sub
 
     Private Sub OnDashboardEnter()
-        If dashboardBrowser.Url Is Nothing Then dashboardBrowser.Navigate("https://play.ralberel.example/dashboard.php")
+        If dashboardBrowser.Url Is Nothing Then dashboardBrowser.Navigate(CombineUrl(serverBox.Text.Trim(), "dashboard.php"))
     End Sub
 
     Private Sub OnRepairConfigClick()
