@@ -505,7 +505,7 @@ Public Class MainForm
             SetBusy(True, "Preparando jogo...")
             RepairLocalConfig(False)
             If autoUpdateCheck.Checked Then
-                Await CheckForUpdatesAsync(False)
+                Await CheckForUpdatesAsync(False, True)
             End If
 
             Dim exePath = ResolveGameExePath()
@@ -532,8 +532,8 @@ Public Class MainForm
         End Try
     End Function
 
-    Private Async Function CheckForUpdatesAsync(ByVal fullRepair As Boolean) As Task
-        If isBusy AndAlso Not fullRepair Then Return
+    Private Async Function CheckForUpdatesAsync(ByVal fullRepair As Boolean, Optional ByVal startingGame As Boolean = False) As Task
+        If isBusy AndAlso Not fullRepair AndAlso Not startingGame Then Return
         Try
             SetBusy(True, "Checando manifest...")
             updateProgress.Value = 0
