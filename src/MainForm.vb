@@ -592,7 +592,7 @@ Public Class MainForm
             WriteLog("Erro no update: " & ex.ToString())
             MessageBox.Show("Erro no update: " & ex.Message, "RalbeRel Launcher", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         Finally
-            SetBusy(False, "Pronto.")
+            SetBusy(False, "")
         End Try
     End Function
 
