@@ -244,7 +244,9 @@ Public Class MainForm
             End Using
         End If
 
-        TextRenderer.DrawText(e.Graphics, page.Text, New Font("Segoe UI", 10.0!, FontStyle.Bold), e.Bounds, If(selected, Color.White, Color.FromArgb(175, 193, 214)), TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+        Using tabFont As New Font("Segoe UI", 10.0!, FontStyle.Bold)
+            TextRenderer.DrawText(e.Graphics, page.Text, tabFont, e.Bounds, If(selected, Color.White, Color.FromArgb(175, 193, 214)), TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+        End Using
     End Sub
 
     Private Sub RepairLocalConfig(ByVal showMessage As Boolean)
@@ -518,7 +520,7 @@ Public Class MainForm
             Dim startInfo As New ProcessStartInfo(exePath) With {.WorkingDirectory = appRoot, .UseShellExecute = True}
             Process.Start(startInfo)
             WriteLog("Jogo iniciado: " & exePath)
-            If closeOnStartCheck.Checked Then
+            If closeOnStartCheck.Checked AndAlso Not minimizeOnStartCheck.Checked Then
                 Close()
             ElseIf minimizeOnStartCheck.Checked Then
                 WindowState = FormWindowState.Minimized
@@ -545,7 +547,7 @@ Public Class MainForm
                 Dim manifest = TryCast(serializer.DeserializeObject(json), Dictionary(Of String, Object))
                 If manifest Is Nothing Then Throw New InvalidDataException("Manifest JSON invalido.")
                 Dim baseUrl = If(manifest.ContainsKey("baseUrl"), Convert.ToString(manifest("baseUrl")), "https://play.ralberel.example/client/files/")
-                Dim files = TryCast(manifest("files"), Object())
+                Dim files = If(manifest.ContainsKey("files"), TryCast(manifest("files"), Object()), Nothing)
                 If files Is Nothing Then
                     updateStatus.Text = "Manifest sem arquivos. Client considerado atualizado."
                     WriteLog(updateStatus.Text)
