@@ -11,7 +11,6 @@ Public Class MainForm
     Private Const SiteUrl As String = "https://play.ralberel.example"
     Private Const ManifestUrl As String = "https://play.ralberel.example/client/manifest.json"
     Private Const GameRelativePath As String = "Bin\MicroVolts.exe"
-    Private Const Lf As String = Chr(10)
 
     Private ReadOnly serializer As New JavaScriptSerializer()
     Private ReadOnly statusTimer As New Timer()
@@ -251,10 +250,10 @@ Public Class MainForm
 
     Private Sub RepairLocalConfig(ByVal showMessage As Boolean)
         Try
-            WriteAllTextSafe(Path.Combine(appRoot, "Launcher.bat"), "@echo off" & Lf & "start """" ""%~dp0Launcher.exe""" & Lf & "exit" & Lf)
-            WriteAllTextSafe(Path.Combine(appRoot, "updateinfo.ini"), "[update]" & Lf & "addr = http://play.ralberel.example/client/ENG" & Lf & Lf & "[FullFile]" & Lf & "addr = http://play.ralberel.example/client/update/ENG/Full/" & Lf)
-            WriteAllTextSafe(Path.Combine(appRoot, "SteamAuth.ini"), "OTPConnAddr = play.ralberel.example" & Lf & "LoginAddr = https://play.ralberel.example/login.php?ticket=" & Lf & "IDConnectedAddr = https://play.ralberel.example/" & Lf & "RegisterdAddr = https://play.ralberel.example/register.php" & Lf)
-            WriteAllTextSafe(Path.Combine(appRoot, "data\ui\news.xml"), "<?xml version=""1.0"" encoding=""UTF-8""?>" & Lf & "<news>" & Lf & "  <item>" & Lf & "    <title>RalbeRel Toy Battles</title>" & Lf & "    <url>https://play.ralberel.example</url>" & Lf & "    <text>Crie sua conta, baixe o cliente e acompanhe o ranking em play.ralberel.example.</text>" & Lf & "  </item>" & Lf & "</news>" & Lf)
+            WriteAllTextSafe(Path.Combine(appRoot, "Launcher.bat"), "@echo off" & vbLf & "start """" ""%~dp0Launcher.exe""" & vbLf & "exit" & vbLf)
+            WriteAllTextSafe(Path.Combine(appRoot, "updateinfo.ini"), "[update]" & vbLf & "addr = http://play.ralberel.example/client/ENG" & vbLf & vbLf & "[FullFile]" & vbLf & "addr = http://play.ralberel.example/client/update/ENG/Full/" & vbLf)
+            WriteAllTextSafe(Path.Combine(appRoot, "SteamAuth.ini"), "OTPConnAddr = play.ralberel.example" & vbLf & "LoginAddr = https://play.ralberel.example/login.php?ticket=" & vbLf & "IDConnectedAddr = https://play.ralberel.example/" & vbLf & "RegisterdAddr = https://play.ralberel.example/register.php" & vbLf)
+            WriteAllTextSafe(Path.Combine(appRoot, "data\ui\news.xml"), "<?xml version=""1.0"" encoding=""UTF-8""?>" & vbLf & "<news>" & vbLf & "  <item>" & vbLf & "    <title>RalbeRel Toy Battles</title>" & vbLf & "    <url>https://play.ralberel.example</url>" & vbLf & "    <text>Crie sua conta, baixe o cliente e acompanhe o ranking em play.ralberel.example.</text>" & vbLf & "  </item>" & vbLf & "</news>" & vbLf)
             PatchLauncherIni()
 
             If showMessage Then
@@ -280,7 +279,7 @@ Public Class MainForm
     End Sub
 
     Private Function ReplaceIniValue(ByVal text As String, ByVal key As String, ByVal value As String) As String
-        Dim lines = text.Replace(Chr(13) & Chr(10), Chr(10)).Split(New Char() {Chr(10)})
+        Dim lines = text.Replace(vbCrLf, vbLf).Split(New Char() {ControlChars.Lf})
         Dim changed = False
         For i = 0 To lines.Length - 1
             Dim trimmedStart = lines(i).TrimStart()
@@ -289,8 +288,8 @@ Public Class MainForm
                 changed = True
             End If
         Next
-        If Not changed Then Return text & Lf & key & " = " & value
-        Return String.Join(Lf, lines)
+        If Not changed Then Return text & vbLf & key & " = " & value
+        Return String.Join(vbLf, lines)
     End Function
 
     Private Function ReplaceOldDomains(ByVal text As String) As String
