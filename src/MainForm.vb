@@ -459,7 +459,7 @@ Public Class MainForm
     End Sub
 
     Private Function CoverRect(ByVal imageSize As Size, ByVal targetSize As Size) As Rectangle
-        Dim scale = Math.Max(CDbl(targetSize.Width) / imageSize.Width, CDbl(targetSize.Height) / imageSize.Height)
+        Dim scale = Math.Max(targetSize.Width / imageSize.Width, targetSize.Height / imageSize.Height)
         Dim width = CInt(imageSize.Width * scale)
         Dim height = CInt(imageSize.Height * scale)
         Return New Rectangle((targetSize.Width - width) \ 2, (targetSize.Height - height) \ 2, width, height)
